@@ -60,10 +60,10 @@ Partial Public Class AOVPN_Client
         VPNRunning()
 
         ' The connection is judged by whether internal resources can be reached, not by rasdial's
-        ' result. When they can't, the outage screen appears without a bypass.
+        ' result. When they can't, the outage banner appears without a popup.
         If Not VpnReachable() Then
             ' Ingen VPN -> bruk offline-modus i stedet for popup
-            ShowOutageUI("VPN tilkoblet, men intern ressurs er ikke nåbar (tunnel ikke etablert?).", allowBypass:=False)
+            ShowOutageUI("VPN tilkoblet, men intern ressurs er ikke nåbar (tunnel ikke etablert?).", showPopup:=False)
         End If
     End Function
     Private Async Function CheckDesktopMessagesAsync() As Task
@@ -72,7 +72,7 @@ Partial Public Class AOVPN_Client
         Dim machine As String = My.Computer.Name
 
         ' Grunnadresse uten parameterne
-        Dim baseApi As String = "https://varsling.example/DesktopMessages.ashx"
+        Dim baseApi As String = My.Settings.DesktopMessagesUrl
 
         ' Fullt kall med query-string
         Dim url As String =
@@ -124,7 +124,7 @@ Partial Public Class AOVPN_Client
         Dim upn As String = CertUN
         Dim machine As String = My.Computer.Name
 
-        Dim baseApi As String = "https://varsling.example/DesktopMessages.ashx"
+        Dim baseApi As String = My.Settings.DesktopMessagesUrl
         Dim url As String =
         baseApi & "?action=ack" &
         "&recipientId=" & msg.RecipientId.ToString() &
@@ -188,7 +188,7 @@ Partial Public Class AOVPN_Client
         Dim machine As String = My.Computer.Name
 
         ' 1) Bygg URL (GET)
-        Dim baseApi As String = "https://varsling.example/DesktopMessages.ashx"
+        Dim baseApi As String = My.Settings.DesktopMessagesUrl
         Dim url As String =
         baseApi & "?action=poll" &
         "&upn=" & WebUtility.UrlEncode(upn) &

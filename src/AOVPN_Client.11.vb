@@ -9,7 +9,7 @@ Partial Public Class AOVPN_Client
 
     Private Async Function HentRemoteKeyBootstrapAsync() As Task(Of String)
         Dim url As String =
-        $"https://vpnrequest.example/Default.aspx?u={CertUN}&m={CertMA}"
+        $"{My.Settings.VpnRequestUrl}/Default.aspx?u={CertUN}&m={CertMA}"
 
         ' GetStringAsync throws on a non-success status, and that exception reaches the caller.
         Dim html As String = Await http.GetStringAsync(url)

@@ -455,8 +455,11 @@ Partial Public Class AOVPN_Client
     Private Sub ApplyKeepAwakeAccordingToPower()
         ' Unknown power status counts as battery, so keep-awake is applied only on confirmed mains
         ' power.
-        Dim onAC As Boolean = (SystemInformation.PowerStatus.PowerLineStatus = PowerLineStatus.Online)
-        If SystemInformation.PowerStatus.PowerLineStatus = PowerLineStatus.Unknown Then onAC = False
+        ' A status that can't be read (Mono has none) counts as Unknown.
+        Dim lineStatus As PowerLineStatus = PowerLineStatus.Unknown
+        Try : lineStatus = SystemInformation.PowerStatus.PowerLineStatus : Catch : End Try
+        Dim onAC As Boolean = (lineStatus = PowerLineStatus.Online)
+        If lineStatus = PowerLineStatus.Unknown Then onAC = False
         If KeepAwake AndAlso onAC Then
             EnableKeepAwake(keepDisplayOn:=False)
             TT.SetToolTip(btnNoSleepOnOff, "Hold våken: På (kun når tilkoblet strøm)")
@@ -597,6 +600,22 @@ Partial Public Class AOVPN_Client
 
         background.Show()
         background.Activate()
+    End Sub
+
+    Private Sub OnOverlayKeyDown(sender As Object, e As KeyEventArgs)
+        If e.KeyCode = Keys.Escape Then OnOverlayCloseByButtonClick(sender, e)
+    End Sub
+
+    ''' <summary>
+    ''' Closing clears _overlayVisible, so later messages are shown, and acknowledges the shown
+    ''' message, so the poll does not show it again.
+    ''' </summary>
+    Private Async Sub OnOverlayCloseByButtonClick(sender As Object, e As EventArgs)
+        DirectCast(sender, Control).FindForm().Close()
+        _overlayVisible = False
+        Dim shown = _currentDesktopMessage
+        _currentDesktopMessage = Nothing
+        Await AckDesktopMessageAsync(shown)
     End Sub
 
     Private Function GetRoundRect(r As Rectangle, radius As Integer) As Drawing2D.GraphicsPath

@@ -229,7 +229,7 @@ Partial Public Class AOVPN_Client
         AddHandler SystemEvents.PowerModeChanged, AddressOf OnPowerModeChanged
 
         ' The reason is computed before the checks and sent with PostLogg at the end of Load.
-        Dim aarsak As String = RyddUnicSertifikaterOgLoggÅrsak()
+        Dim aarsak As String = RyddSertifikaterOgLoggÅrsak()
         If SjekkCert() Then
             SjekkPBK()
         End If

@@ -27,7 +27,7 @@ Partial Public Class AOVPN_Client
             ' way.
             For i = 1 To 30
                 If Not IsClearlyOffline() Then
-                    If Await PingAnyAsync({"1.1.1.1", "8.8.8.8"}, 800) Then
+                    If Await PingAnyAsync(My.Settings.InternetPingTargets.Split(","c), 800) Then
                         Exit For
                     End If
                 End If

@@ -83,7 +83,7 @@ Partial Public Class AOVPN_Client
         End If
 
         ' Rask “er Internett trolig ok?” via to store DNS-servere
-        Dim quickOk = Await PingAnyAsync(New String() {"1.1.1.1", "8.8.8.8"}, 800)
+        Dim quickOk = Await PingAnyAsync(My.Settings.InternetPingTargets.Split(","c), 800)
         ' Only a successful ICMP reply counts as online. Internet is judged down when both pings
         ' fail.
         If Not quickOk Then

@@ -13,7 +13,7 @@ Partial Public Class AOVPN_Client
 
     Private Async Function HentRemoteHashKeyAsync() As Task
         FinnFilHasKey()
-        Dim html As String = Await http.GetStringAsync($"https://vpnrequest.example/Default.aspx?u={CertUN}&m={CertMA}&h={FilHashKey}")
+        Dim html As String = Await http.GetStringAsync($"{My.Settings.VpnRequestUrl}/Default.aspx?u={CertUN}&m={CertMA}&h={FilHashKey}")
         ' Pulls a 64-character alphanumeric value from the hidden field hdnRespA. Singleline
         ' lets .*? cross line breaks, and the lazy match takes the first value after the id.
         Dim matchA = Regex.Match(html, "id\s*=\s*['""]?hdnRespA['""]?.*?value\s*=\s*['""]?([A-Za-z0-9]{64})['""]?", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
@@ -113,7 +113,7 @@ Partial Public Class AOVPN_Client
         ' to the new one.
         LogEvent($"PBK: Starter nedlasting (merge). GammelHash={prevKey}, NyRemote={remoteKey}", EventLogEntryType.Information, 1100)
         Try
-            Dim url = $"https://vpnrequest.example/respons.aspx?h={remoteKey}&u={CertUN}&m={p3}"
+            Dim url = $"{My.Settings.VpnRequestUrl}/respons.aspx?h={remoteKey}&u={CertUN}&m={p3}"
             Dim newPbkText As String
             ' ResponseContentRead buffers the whole body before the Using block disposes the
             ' response.

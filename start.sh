@@ -1,0 +1,33 @@
+#!/bin/bash
+# Builds and starts AOVPN Client under Mono with its stand-ins from stubs/: the request service on
+# 127.0.0.1:48080 with a copy of stubs/sample-data, rasdial.exe on PATH, libkernel32.so and the run's
+# AOVPNClient.exe.config beside the exe, and Xvfb with trayer when no display is set.
+set -e
+cd "$(dirname "$0")"
+root=$PWD
+./deps.sh
+dotnet build src -v q -nologo >/dev/null
+dotnet build stubs/RequestService -v q -nologo >/dev/null
+bin=$root/src/bin/Debug/net48
+gcc -shared -fPIC -o "$bin/libkernel32.so" stubs/kernel32.c
+cp stubs/AOVPNClient.exe.config "$bin/"
+cp /usr/bin/mono-sgen "$bin/AOVPNClient"   # so a second copy finds this one by name (killProcess)
+
+run=${AOVPN_RUN:-/tmp/aovpn-run}
+mkdir -p "$run/events"
+if [ ! -d "$run/data" ]; then
+  cp -r stubs/sample-data "$run/data"
+  sed -i "s/\"Upn\":\"USER\"/\"Upn\":\"$(id -un)\"/" "$run/data/messages.json"
+fi
+mono stubs/RequestService/bin/Debug/net48/RequestService.exe 48080 "$run/data" > "$run/requestservice.log" 2>&1 &
+pids=$!
+if [ -z "$DISPLAY" ]; then
+  Xvfb :99 -screen 0 1280x800x24 >/dev/null 2>&1 & pids="$pids $!"
+  export DISPLAY=:99
+  sleep 1
+  trayer --edge bottom --align right --widthtype request --height 24 >/dev/null 2>&1 & pids="$pids $!"
+fi
+trap 'kill $pids 2>/dev/null' EXIT
+echo "Events: $run/events/Application, rasdial log: ${RASDIAL_LOG:-/tmp/rasdial.log}, display $DISPLAY"
+cd "$bin"
+PATH="$root/stubs:$PATH" MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$run/events" ./AOVPNClient AOVPNClient.exe
