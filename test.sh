@@ -8,6 +8,7 @@ dotnet build tests -v q -nologo
 bin=$PWD/tests/bin/Debug/net48
 gcc -shared -fPIC -o "$bin/libkernel32.so" stubs/kernel32.c
 cp stubs/AOVPNClient.exe.config "$bin/"
+cp stubs/AOVPNClient.exe.config "$bin/Tests.dll.config"   # no test reaches an address the code names
 runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
 tmp=$(mktemp -d)
 mkdir -p "$tmp/home"

@@ -362,8 +362,8 @@ Partial Public Class AOVPN_Client
     End Sub
 
     ''' <summary>
-    ''' Saves the timer states before stopping them; calling this twice without EndDebugSession
-    ''' would save False and leave the timers off afterwards.
+    ''' Saves the timer states before stopping them, for EndDebugSession to restore; the debug round
+    ''' (RunDebugOnceAsync) calls it once and starts its own session.
     ''' </summary>
     Private Sub BeginDebugSession()
         ' Lagre forrige tilstand og stopp timere under debug

@@ -93,7 +93,6 @@ Partial Public Class AOVPN_Client
                         CancelDebug()
                         pnlLogg.Visible = False
                     Else
-                        BeginDebugSession()
                         pnlLogg.Visible = True
                         pnlLogg.BringToFront()
                         Await RunDebugOnceAsync()

@@ -14,20 +14,34 @@ Public Class Client
     Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
     Public Form As AOVPN_Client.AOVPN_Client
 
-    ''' <summary>With start, the form is run as the program runs it, so Load (the start) runs.</summary>
-    Public Sub New(Optional start As Boolean = True)
+    ''' <summary>Mono's X11 driver serves one UI thread well: every form lives on this one.</summary>
+    Private Shared ReadOnly Pump As Control = StartPump()
+
+    Private Shared Function StartPump() As Control
+        Dim pumpControl As Control = Nothing
         Dim ready As New ManualResetEventSlim()
         Dim ui As New Thread(Sub()
                                  Thread.CurrentPrincipal = New WindowsPrincipal(WindowsIdentity.GetCurrent())
-                                 Form = New AOVPN_Client.AOVPN_Client()
-                                 Dim h = Form.Handle
+                                 AddHandler Application.ThreadException, Sub(s, e) Console.WriteLine("UI: " & e.Exception.Message)
+                                 pumpControl = New Control()
+                                 Dim h = pumpControl.Handle
                                  ready.Set()
-                                 If start Then Application.Run(Form) Else Application.Run()
+                                 Application.Run()
                              End Sub)
         ui.SetApartmentState(ApartmentState.STA)
         ui.IsBackground = True
         ui.Start()
         ready.Wait()
+        Return pumpControl
+    End Function
+
+    ''' <summary>With start, the form is shown as the program shows it, so Load (the start) runs.</summary>
+    Public Sub New(Optional start As Boolean = True)
+        Pump.Invoke(New Action(Sub()
+                                   Form = New AOVPN_Client.AOVPN_Client()
+                                   Dim h = Form.Handle
+                               End Sub))
+        If start Then Pump.BeginInvoke(New Action(AddressOf Form.Show))
     End Sub
 
     Public Function OnUi(Of T)(f As Func(Of T)) As T
@@ -77,9 +91,37 @@ Public Class Client
                     End Function)
     End Function
 
-    Public Sub Key(k As Keys)
-        OnUi(Sub() GetType(Form).GetMethod("OnKeyDown", Flags).Invoke(Form, {New KeyEventArgs(k)}))
+    ''' <summary>A key as the window gets it: the form's KeyDown (KeyPreview), then dialog keys.</summary>
+    Public Sub Press(k As Keys)
+        OnUi(Sub()
+                 Dim e As New KeyEventArgs(k)
+                 GetType(Form).GetMethod("OnKeyDown", Flags).Invoke(Form, {e})
+                 If Not e.Handled Then GetType(Form).GetMethod("ProcessDialogKey", Flags).Invoke(Form, {k})
+             End Sub)
     End Sub
+
+    ''' <summary>Raises a control's or timer's event through its handler, as a click or tick does.</summary>
+    Public Sub Raise(handler As String)
+        [Call](handler, Nothing, EventArgs.Empty)
+    End Sub
+
+    ''' <summary>Waits until both runs of Load (Mono raises it twice) have sent their closing PostLogg.</summary>
+    Public Sub WaitStarted()
+        WaitUntil(Function() Logg().Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("&del=") AndAlso Not l.TrimEnd().EndsWith("&del=")) >= 2)
+    End Sub
+
+    Public Function Timers() As String
+        Return OnUi(Function() String.Join(",", {"tmrSjekk", "tmrVPNRunning", "tmrConn"}.Select(Function(t) CType([Get](t), System.Windows.Forms.Timer).Enabled)))
+    End Function
+
+    ''' <summary>The text of the other open windows (overlay, toast, message box), or "".</summary>
+    Public Function OtherWindows() As String
+        Return OnUi(Function() String.Join("|", Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot Form AndAlso f.Visible).Select(Function(f) AllText(f))))
+    End Function
+
+    Private Shared Function AllText(c As Control) As String
+        Return c.Text & " " & String.Join(" ", c.Controls.Cast(Of Control)().Select(Function(x) AllText(x)))
+    End Function
 
     Public Function Tip(control As String) As String
         Return OnUi(Function() CType([Get]("TT"), ToolTip).GetToolTip(Ctl(Of Control)(control)))
@@ -104,6 +146,8 @@ End Class
 
 Public Module Harness
     Public Const Port As Integer = 48181
+    ''' <summary>A name that never resolves, and so is never looked up: a ping to it fails here.</summary>
+    Public Const Unreachable As String = "intern ressurs"
     Public ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
     Public ReadOnly Home As String = Environment.GetEnvironmentVariable("HOME")
     Public ReadOnly Pbk As String = Path.Combine(Home, ".config", "Microsoft", "Network", "Connections", "Pbk")
@@ -120,6 +164,12 @@ Public Module Harness
 
     ''' <summary>A clean machine: no certificates, profile, events or VPN adapter; settings at their
     ''' defaults with every address on this machine; the request service running on an empty folder.</summary>
+    ''' <summary>A setting as saved, read as the next start of the program reads it.</summary>
+    Public Function Saved(name As String) As Object
+        Dim fresh = CType(Activator.CreateInstance(Settings.GetType(), True), ApplicationSettingsBase)
+        Return fresh(name)
+    End Function
+
     Public Sub Reset()
         For Each d In {Path.Combine(Home, ".config", ".mono"), Path.Combine(Home, ".config", "aovpn-ca"), Pbk, Data, EventFolder}
             If Directory.Exists(d) Then Directory.Delete(d, True)
@@ -133,7 +183,7 @@ Public Module Harness
         Settings("InternetPingTargets") = "127.0.0.1"
         Settings("VpnServerHost") = "127.0.0.1"
         Settings("ServicePort") = Port
-        Settings("PingTarget") = ""
+        Settings("PingTarget") = Unreachable
         If service Is Nothing Then
             service = New RequestService.RequestService(Port, Data)
             service.Start()
