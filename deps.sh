@@ -1,7 +1,7 @@
 #!/bin/bash
 # Installs what the build, the run and the tests need on this machine (Debian with the dotnet SDK).
 need=()
-for pair in mono:mono-devel xvfb-run:xvfb trayer:trayer xdotool:xdotool import:imagemagick ip:iproute2 openssl:openssl gcc:gcc; do
+for pair in mono:mono-devel xvfb-run:xvfb trayer:trayer xdotool:xdotool ip:iproute2 openssl:openssl gcc:gcc; do
   command -v "${pair%%:*}" >/dev/null || need+=("${pair#*:}")
 done
 if [ ${#need[@]} -gt 0 ]; then

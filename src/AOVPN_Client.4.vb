@@ -563,7 +563,7 @@ Partial Public Class AOVPN_Client
         Dim s = NormalizeNewlines(If(text, String.Empty))
         ' The lookbehind finds a header preceded by only one CRLF and adds another. A header at
         ' the very start of the text has no CRLF before it and is left alone.
-        Dim rx As New Regex("(?<!\r\n\r\n)(\r\n)\[\s*" & Regex.Escape(sectionName) & "\s*\]",
+        Dim rx As New Regex("(?<!\r\n)(\r\n)\[\s*" & Regex.Escape(sectionName) & "\s*\]",
                         RegexOptions.Multiline)
         Return rx.Replace(s, vbCrLf & "$0")
     End Function

@@ -62,9 +62,10 @@ Partial Public Class AOVPN_Client
         Dim tmp = IO.Path.Combine(dir, name & ".new")
         Dim bak = IO.Path.Combine(dir, name & ".bak")
 
-        ' Skriv til .new med samme encoding/BOM som original
-        Dim bytes As Byte() = If(TypeOf enc Is UTF8Encoding AndAlso DirectCast(enc, UTF8Encoding).GetPreamble().Length > 0,
-                             New UTF8Encoding(encoderShouldEmitUTF8Identifier:=True).GetBytes(content),
+        ' Skriv til .new med samme encoding/BOM som original. Encoding.Default (a file without BOM) is
+        ' UTF-8 under Mono, and gets no BOM.
+        Dim bytes As Byte() = If(TypeOf enc Is UTF8Encoding AndAlso DirectCast(enc, UTF8Encoding).GetPreamble().Length > 0 AndAlso enc IsNot Encoding.Default,
+                             New Byte() {&HEF, &HBB, &HBF}.Concat(enc.GetBytes(content)).ToArray(),
                              If(enc Is Encoding.Unicode, New Byte() {&HFF, &HFE}.Concat(enc.GetBytes(content)).ToArray(),
                              If(enc Is Encoding.BigEndianUnicode, New Byte() {&HFE, &HFF}.Concat(enc.GetBytes(content)).ToArray(),
                              enc.GetBytes(content))))

@@ -374,4 +374,44 @@ Public Class JobTests
             WaitUntil(Function() c.Timers() = before)
         End Using
     End Sub
+
+    ''' <summary>The program as its own process, started as ./start.sh starts it: through a copy of
+    ''' mono-sgen named AOVPNClient, so that other copies find it by name.</summary>
+    Private Shared Function StartProgram() As Process
+        Dim bin = AppDomain.CurrentDomain.BaseDirectory
+        Return Process.Start(New ProcessStartInfo(Path.Combine(bin, "AOVPNClient"), "AOVPNClient.exe") With {.WorkingDirectory = bin, .UseShellExecute = False})
+    End Function
+
+    Private Shared Function Windows() As String()
+        Return Harness.Run("xdotool", "search --onlyvisible --name ""SELROVEX Certificate""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
+    <Fact>
+    Public Sub Job17_CtrlXEndsTheProgram()
+        Dim before = Windows()
+        Using p = StartProgram()
+            WaitUntil(Function() Windows().Except(before).Any())
+            Dim w = Windows().Except(before).First()
+            Harness.Run("xdotool", "windowfocus " & w)
+            Harness.Run("xdotool", "key --window " & w & " ctrl+x")
+            Assert.True(p.WaitForExit(20000))
+        End Using
+        Assert.Contains("Avslutter. Årsak=Ctrl+X", Events())
+    End Sub
+
+    <Fact>
+    Public Sub Job19_SecondCopyEndsTheFirst()
+        Dim before = Windows()
+        Using first = StartProgram()
+            WaitUntil(Function() Windows().Except(before).Any())
+            Using second = StartProgram()
+                Try
+                    Assert.True(first.WaitForExit(30000))
+                    Assert.False(second.HasExited)
+                Finally
+                    If Not second.HasExited Then second.Kill()
+                End Try
+            End Using
+        End Using
+    End Sub
 End Class
