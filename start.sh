@@ -11,7 +11,7 @@ dotnet build stubs/RequestService -v q -nologo >/dev/null
 bin=$root/src/bin/Debug/net48
 gcc -shared -fPIC -o "$bin/libkernel32.so" stubs/kernel32.c
 cp stubs/AOVPNClient.exe.config "$bin/"
-cp /usr/bin/mono-sgen "$bin/AOVPNClient"   # so a second copy finds this one by name (killProcess)
+rm -f "$bin/AOVPNClient"; cp /usr/bin/mono-sgen "$bin/AOVPNClient"   # so a second copy finds this one by name (killProcess)
 
 run=${AOVPN_RUN:-/tmp/aovpn-run}
 mkdir -p "$run/events"

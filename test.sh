@@ -9,9 +9,9 @@ bin=$PWD/tests/bin/Debug/net48
 gcc -shared -fPIC -o "$bin/libkernel32.so" stubs/kernel32.c
 cp stubs/AOVPNClient.exe.config "$bin/"
 cp stubs/AOVPNClient.exe.config "$bin/Tests.dll.config"   # no test reaches an address the code names
-cp /usr/bin/mono-sgen "$bin/AOVPNClient"   # the program started as its own process (jobs 17, 19)
+rm -f "$bin/AOVPNClient"; cp /usr/bin/mono-sgen "$bin/AOVPNClient"   # the program started as its own process (jobs 17, 19)
 runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
-tmp=$(mktemp -d)
+tmp=${AOVPN_TEST_TMP:-$(mktemp -d)}
 mkdir -p "$tmp/home"
 export HOME=$tmp/home MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$tmp/events RASDIAL_LOG=$tmp/rasdial.log PATH=$PWD/stubs:$PATH
 xvfb-run -a -s "-screen 0 1280x800x24" mono "$runner" "$bin/Tests.dll" -noshadow "$@"
