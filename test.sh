@@ -14,4 +14,8 @@ runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2
 tmp=${AOVPN_TEST_TMP:-$(mktemp -d)}
 mkdir -p "$tmp/home"
 export HOME=$tmp/home MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$tmp/events RASDIAL_LOG=$tmp/rasdial.log PATH=$PWD/stubs:$PATH
-xvfb-run -a -s "-screen 0 1280x800x24" mono "$runner" "$bin/Tests.dll" -noshadow "$@"
+set +e
+xvfb-run -a -s "-screen 0 1280x800x24" mono "$runner" "$bin/Tests.dll" -noshadow "$@" | tee "$tmp/out.txt"
+status=${PIPESTATUS[0]}
+tr -d , < "$tmp/out.txt" | awk '/Total:/ { print $3-$5-$7-$9 " passed, " $5+$7 " failed, " $9 " skipped" }'
+exit $status

@@ -41,9 +41,11 @@ Public Class JobTests
         IssueCert(60)
         ServeProfile()
         Settings("VarsleLinjeBrudd") = True
+        Settings("AutoConnectVPN") = True
         Settings.Save()
         Using c As New Client()
             c.WaitStarted()
+            Assert.Contains("rasdial.exe SELROVEX VPN", RasdialCalls())
             Assert.Contains("Start: PingTarget=", Events())
             Assert.Contains("res=1", Logg())
             Assert.Contains("del=Ingen+sertifikater+fra+utsteder+funnet", Logg())
@@ -52,7 +54,7 @@ Public Class JobTests
             Assert.Equal("green", c.Light("picVpnUpToDate"))
             Assert.Equal("green", c.Light("btnVarsleLinjeBrudd"))
             Assert.Equal("Varsle ved linjebrudd: På", c.Tip("btnVarsleLinjeBrudd"))
-            Assert.Equal("grey", c.Light("btnAutoOnOff"))
+            Assert.Equal("green", c.Light("btnAutoOnOff"))
             Assert.Equal("Sjekk kjøres hvert 15'ende minutt", c.Prop("lblInterval", Function(l) l.Text))
             Assert.False(c.OnUi(Function() CType(c.Get("devBar"), Panel).Visible))
             Assert.True(c.OnUi(Function() CType(c.Get("Notify"), NotifyIcon).Visible))
