@@ -35,6 +35,11 @@ Public Class Client
         Return pumpControl
     End Function
 
+    ''' <summary>Runs on the UI thread, where the program reads its settings.</summary>
+    Public Shared Sub OnPump(a As Action)
+        Pump.Invoke(a)
+    End Sub
+
     ''' <summary>With start, the form is shown as the program shows it, so Load (the start) runs.</summary>
     Public Sub New(Optional start As Boolean = True)
         Pump.Invoke(New Action(Sub()
@@ -105,13 +110,16 @@ Public Class Client
         [Call](handler, Nothing, EventArgs.Empty)
     End Sub
 
-    ''' <summary>Waits until both runs of Load (Mono raises it twice) have sent their closing PostLogg.</summary>
+    ''' <summary>Waits until Load has sent its closing PostLogg, and a second run of it (Mono may raise
+    ''' Load twice) has had time to end.</summary>
     Public Sub WaitStarted()
-        WaitUntil(Function() Logg().Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("&del=") AndAlso Not l.TrimEnd().EndsWith("&del=")) >= 2)
+        WaitUntil(Function() Logg().Split({vbLf}, StringSplitOptions.None).Any(Function(l) l.Contains("&del=") AndAlso Not l.TrimEnd().EndsWith("&del=")))
+        Thread.Sleep(1000)
     End Sub
 
     Public Function Timers() As String
-        Return OnUi(Function() String.Join(",", {"tmrSjekk", "tmrVPNRunning", "tmrConn"}.Select(Function(t) CType([Get](t), System.Windows.Forms.Timer).Enabled)))
+        ' Not tmrConn: its own tick turns it off while it runs.
+        Return OnUi(Function() String.Join(",", {"tmrSjekk", "tmrVPNRunning", "tmrAutoStart"}.Select(Function(t) CType([Get](t), System.Windows.Forms.Timer).Enabled)))
     End Function
 
     ''' <summary>The text of the other open windows (overlay, toast, message box), or "".</summary>
@@ -133,6 +141,10 @@ Public Class Client
                      For Each t In {"tmrSjekk", "tmrVPNRunning", "tmrConn", "tmrAutoStart", "tmrDnsAlert"}
                          CType([Get](t), System.Windows.Forms.Timer).Enabled = False
                      Next
+                 End Sub)
+            ' A dial or recovery still running would reach into the next test.
+            WaitUntil(Function() CType([Get]("_dialLock"), SemaphoreSlim).CurrentCount = 1 AndAlso Not CBool([Get]("_resumeRecoveryRunning")))
+            OnUi(Sub()
                      For Each f In Application.OpenForms.Cast(Of Form)().ToList()
                          If f IsNot Form Then f.Dispose()
                      Next
@@ -177,17 +189,21 @@ Public Module Harness
         Directory.CreateDirectory(Data)
         If File.Exists(RasdialLog) Then File.Delete(RasdialLog)
         Run("ip", "link del selrovex-vpn")
-        Settings.Reset()
-        Settings("VpnRequestUrl") = "http://127.0.0.1:" & Port
-        Settings("DesktopMessagesUrl") = "http://127.0.0.1:" & Port & "/DesktopMessages.ashx"
-        Settings("InternetPingTargets") = "127.0.0.1"
-        Settings("VpnServerHost") = "127.0.0.1"
-        Settings("ServicePort") = Port
-        Settings("PingTarget") = Unreachable
+        Client.OnPump(Sub() Settings.Reset())
+        Setting("VpnRequestUrl", "http://127.0.0.1:" & Port)
+        Setting("DesktopMessagesUrl", "http://127.0.0.1:" & Port & "/DesktopMessages.ashx")
+        Setting("InternetPingTargets", "127.0.0.1")
+        Setting("VpnServerHost", "127.0.0.1")
+        Setting("ServicePort", Port)
+        Setting("PingTarget", Unreachable)
         If service Is Nothing Then
             service = New RequestService.RequestService(Port, Data)
             service.Start()
         End If
+    End Sub
+
+    Public Sub Setting(name As String, value As Object)
+        Client.OnPump(Sub() Settings(name) = value)
     End Sub
 
     Public Function Run(file As String, args As String) As String

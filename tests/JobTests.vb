@@ -40,12 +40,12 @@ Public Class JobTests
     Public Sub Job01_StartRunsChecksUpdatesProfileAndLoadsToggles()
         IssueCert(60)
         ServeProfile()
-        Settings("VarsleLinjeBrudd") = True
-        Settings("AutoConnectVPN") = True
-        Settings.Save()
+        Setting("VarsleLinjeBrudd", True)
+        Setting("AutoConnectVPN", True)
+        Client.OnPump(Sub() Settings.Save())
         Using c As New Client()
             c.WaitStarted()
-            Assert.Contains("rasdial.exe SELROVEX VPN", RasdialCalls())
+            WaitUntil(Function() RasdialCalls().Contains("rasdial.exe SELROVEX VPN"))
             Assert.Contains("Start: PingTarget=", Events())
             Assert.Contains("res=1", Logg())
             Assert.Contains("del=Ingen+sertifikater+fra+utsteder+funnet", Logg())
@@ -194,7 +194,7 @@ Public Class JobTests
             WaitUntil(Function() Logg().Contains("res=1"))
             Assert.Equal("green", c.Light("picUserCertificate"))
 
-            Settings("VpnRequestUrl") = "http://127.0.0.1:1"
+            Setting("VpnRequestUrl", "http://127.0.0.1:1")
             c.Raise("tmrSjekk_Tick")
             WaitUntil(Function() Events().Contains("InstanceID: 1201"))
         End Using
@@ -206,11 +206,10 @@ Public Class JobTests
         Using c As New Client()
             c.WaitStarted()
             c.Call("ShowForm")
-            Assert.Equal("red", c.Light("picVPNRunning"))
+            WaitUntil(Function() c.Light("picVPNRunning") = "red")
             Assert.True(c.Prop("btnStartVPN", Function(b) b.Visible))
             Harness.Run("rasdial.exe", """SELROVEX VPN""")
-            c.Call("VPNRunning")
-            Assert.Equal("green", c.Light("picVPNRunning"))
+            WaitUntil(Function() c.Light("picVPNRunning") = "green")
             Assert.False(c.Prop("btnStartVPN", Function(b) b.Visible))
         End Using
     End Sub
@@ -237,12 +236,12 @@ Public Class JobTests
             Assert.True(CBool(Saved("AutoConnectVPN")))
             Assert.Equal("green", c.Light("btnAutoOnOff"))
 
-            Settings("PingTarget") = "127.0.0.1"
+            Setting("PingTarget", "127.0.0.1")
             c.Raise("tmrAutoStart_Tick")
             Thread.Sleep(1500)
             Assert.Empty(RasdialCalls())
 
-            Settings("PingTarget") = Unreachable
+            Setting("PingTarget", Unreachable)
             c.Raise("tmrAutoStart_Tick")
             WaitUntil(Function() RasdialCalls().Length = 2)
             Assert.EndsWith("/DISCONNECT", RasdialCalls()(0))
@@ -266,7 +265,7 @@ Public Class JobTests
         Using c As New Client()
             c.WaitStarted()
             c.OnUi(Sub() CType(c.Get("tmrConn"), System.Windows.Forms.Timer).Enabled = False)
-            Settings("InternetPingTargets") = Unreachable
+            Setting("InternetPingTargets", Unreachable)
             Assert.False(CBool(c.Call("GuardConnectivityOrInformAsync")))
             Assert.StartsWith("LINJEFEIL - Internet ikke tilgjengelig", Banner(c))
             Assert.Equal("", c.OtherWindows())
@@ -276,13 +275,13 @@ Public Class JobTests
             c.Call("GuardConnectivityOrInformAsync")
             Assert.Contains("Linje utilgjengelig", c.OtherWindows())
 
-            Settings("InternetPingTargets") = "127.0.0.1"
-            Settings("ServicePort") = 1
+            Setting("InternetPingTargets", "127.0.0.1")
+            Setting("ServicePort", 1)
             Assert.False(CBool(c.Call("GuardConnectivityOrInformAsync")))
             Assert.StartsWith("Internet ok. Server svarer ikke.", Banner(c))
             Assert.Contains("VPN-server utilgjengelig", c.OtherWindows())
 
-            Settings("PingTarget") = "127.0.0.1"
+            Setting("PingTarget", "127.0.0.1")
             Assert.True(CBool(c.Call("GuardConnectivityOrInformAsync")))
             Assert.Equal("", Banner(c))
             Assert.Equal("", c.OtherWindows())
@@ -369,7 +368,7 @@ Public Class JobTests
             Assert.Equal({"rasdial.exe SELROVEX VPN /DISCONNECT"}, RasdialCalls())
             Assert.Equal(before, c.Timers())
 
-            Settings("AutoConnectVPN") = True
+            Setting("AutoConnectVPN", True)
             c.Call("OnPowerModeChanged", Nothing, New PowerModeChangedEventArgs(PowerModes.Resume))
             WaitUntil(Function() RasdialCalls().Length = 3)
             Assert.Equal("rasdial.exe SELROVEX VPN", RasdialCalls()(2))
@@ -392,11 +391,15 @@ Public Class JobTests
     Public Sub Job17_CtrlXEndsTheProgram()
         Dim before = Windows()
         Using p = StartProgram()
-            WaitUntil(Function() Windows().Except(before).Any())
-            Dim w = Windows().Except(before).First()
-            Harness.Run("xdotool", "windowfocus " & w)
-            Harness.Run("xdotool", "key --window " & w & " ctrl+x")
-            Assert.True(p.WaitForExit(20000))
+            ' Mono makes the window anew while the start runs, so the keys are sent until they land.
+            WaitUntil(Function()
+                          Dim w = Windows().Except(before).FirstOrDefault()
+                          If w IsNot Nothing Then
+                              Harness.Run("xdotool", "windowfocus " & w)
+                              Harness.Run("xdotool", "key --window " & w & " ctrl+x")
+                          End If
+                          Return p.WaitForExit(2000)
+                      End Function)
         End Using
         Assert.Contains("Avslutter. Årsak=Ctrl+X", Events())
     End Sub
