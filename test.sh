@@ -11,7 +11,7 @@ cp stubs/AOVPNClient.exe.config "$bin/"
 cp stubs/AOVPNClient.exe.config "$bin/Tests.dll.config"   # no test reaches an address the code names
 rm -f "$bin/AOVPNClient"; cp /usr/bin/mono-sgen "$bin/AOVPNClient"   # the program started as its own process (jobs 17, 19)
 runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
-tmp=${AOVPN_TEST_TMP:-$(mktemp -d)}
+tmp=$(mktemp -d)
 mkdir -p "$tmp/home"
 export HOME=$tmp/home MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$tmp/events RASDIAL_LOG=$tmp/rasdial.log PATH=$PWD/stubs:$PATH
 set +e

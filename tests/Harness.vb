@@ -1,4 +1,4 @@
-' Test harness: runs the real AOVPN_Client form on a UI thread of its own with a message loop,
+' Test harness: runs the real AOVPN_Client forms on one UI thread with a message loop,
 ' reaches its private members through reflection, and lays out this machine's stand-ins (the request
 ' service, certificates from stubs/issue-cert.sh, rasdial.exe) for each test.
 Imports System.Configuration
@@ -74,10 +74,6 @@ Public Class Client
                         Return GetType(AOVPN_Client.AOVPN_Client).GetProperty(name, Flags).GetValue(Form)
                     End Function)
     End Function
-
-    Public Sub [Set](name As String, value As Object)
-        OnUi(Sub() GetType(AOVPN_Client.AOVPN_Client).GetField(name, Flags).SetValue(Form, value))
-    End Sub
 
     Public Function Ctl(Of T As Control)(name As String) As T
         Return CType([Get](name), T)

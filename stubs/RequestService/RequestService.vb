@@ -40,17 +40,13 @@ Public Class RequestService
         listener.BeginGetContext(AddressOf OnContext, Nothing)
     End Sub
 
-    Public Sub [Stop]()
-        listener.Close()
-    End Sub
-
     Private Sub OnContext(ar As IAsyncResult)
         Dim ctx As HttpListenerContext
         Try
             ctx = listener.EndGetContext(ar)
             listener.BeginGetContext(AddressOf OnContext, Nothing)
         Catch
-            Return ' stopped
+            Return
         End Try
         Dim status = 200
         Dim text As String
