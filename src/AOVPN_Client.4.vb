@@ -115,7 +115,7 @@ Partial Public Class AOVPN_Client
 
     Private Sub PostLogg(fh As String, sh As String, m As String, u As String, res As String, oidStatus As String, Optional delReason As String = "")
         Dim versjon As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()
-        Dim baseUrl As String = My.Settings.VpnRequestUrl & "/logg.aspx"
+        Dim baseUrl As String = My.Settings.LoggUrl
         ' Posts an empty body. Any failure is swallowed so logging never interrupts the caller.
         Dim url As String = baseUrl & "?fh=" & fh & "&sh=" & sh & "&m=" & m & "&u=" & u & "&res=" & res & "&ver=" & versjon & "&dl=" & DL & "&oid=" & oidStatus & "&del=" & WebUtility.UrlEncode(delReason)
         Try

@@ -187,6 +187,7 @@ Public Module Harness
         Run("ip", "link del selrovex-vpn")
         Client.OnPump(Sub() Settings.Reset())
         Setting("VpnRequestUrl", "http://127.0.0.1:" & Port)
+        Setting("LoggUrl", "http://127.0.0.1:" & Port & "/logg.aspx")
         Setting("DesktopMessagesUrl", "http://127.0.0.1:" & Port & "/DesktopMessages.ashx")
         Setting("InternetPingTargets", "127.0.0.1")
         Setting("VpnServerHost", "127.0.0.1")

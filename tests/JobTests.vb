@@ -105,17 +105,19 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job04_CleanUpKeepsNewestCertificateAndSendsReason()
+        Dim user = IssueCert(60)
         Dim older = IssueCert(60, "selrovex-adcs-ca")
         Thread.Sleep(1100)
         Dim newer = IssueCert(60, "selrovex-adcs-ca")
         Using c As New Client()
             c.WaitStarted()
+            Assert.Equal("green", c.Light("picUserTrust"))
         End Using
         Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadOnly)
         Dim left = store.Certificates.Cast(Of X509Certificate2)().Select(Function(x) x.Thumbprint).ToList()
         store.Close()
-        Assert.Equal({newer}, left)
+        Assert.Equal({user, newer}.OrderBy(Function(t) t), left.OrderBy(Function(t) t))
         Assert.Contains(older & "%3A+slettet+(eldre+duplikat+med+OID)", Logg())
     End Sub
 

@@ -85,6 +85,14 @@ Namespace My
         End Property
 
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("https://vpnrequest.selrovex.no/logg.aspx")>
+        Public ReadOnly Property LoggUrl() As String
+            Get
+                Return CType(Me("LoggUrl"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("https://varsling.example/DesktopMessages.ashx")>
         Public ReadOnly Property DesktopMessagesUrl() As String
             Get
