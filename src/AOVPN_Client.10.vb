@@ -18,17 +18,18 @@ Partial Public Class AOVPN_Client
         Try
             Await Task.Run(
             Sub()
-                Dim p As New Process()
-                p.StartInfo.FileName = "rasdial.exe"
-                p.StartInfo.Arguments = """SELROVEX VPN"" /DISCONNECT"
-                p.StartInfo.UseShellExecute = False
-                p.StartInfo.CreateNoWindow = True
-                p.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                p.Start()
-                ' WaitForExit stops waiting after 7 seconds but does not end rasdial, and the exit
-                ' code is never read. Only an exception from starting the process reaches the
-                ' Catch.
-                p.WaitForExit(7000)
+                Using p As New Process()
+                    p.StartInfo.FileName = "rasdial.exe"
+                    p.StartInfo.Arguments = """SELROVEX VPN"" /DISCONNECT"
+                    p.StartInfo.UseShellExecute = False
+                    p.StartInfo.CreateNoWindow = True
+                    p.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    p.Start()
+                    ' WaitForExit stops waiting after 7 seconds but does not end rasdial, and the exit
+                    ' code is never read. Only an exception from starting the process reaches the
+                    ' Catch.
+                    p.WaitForExit(7000)
+                End Using
             End Sub)
         Catch
             ' ignorer disconnect-feil
@@ -39,16 +40,17 @@ Partial Public Class AOVPN_Client
         Try
             Await Task.Run(
             Sub()
-                Dim p As New Process()
-                p.StartInfo.FileName = "rasdial.exe"
-                p.StartInfo.Arguments = """SELROVEX VPN"""
-                p.StartInfo.UseShellExecute = False
-                p.StartInfo.CreateNoWindow = True
-                p.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                p.Start()
-                ' After at most 30 seconds this continues to the status check, whether or not
-                ' rasdial has finished.
-                p.WaitForExit(30000) ' gi den en sjanse
+                Using p As New Process()
+                    p.StartInfo.FileName = "rasdial.exe"
+                    p.StartInfo.Arguments = """SELROVEX VPN"""
+                    p.StartInfo.UseShellExecute = False
+                    p.StartInfo.CreateNoWindow = True
+                    p.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    p.Start()
+                    ' After at most 30 seconds this continues to the status check, whether or not
+                    ' rasdial has finished.
+                    p.WaitForExit(30000) ' gi den en sjanse
+                End Using
             End Sub)
         Catch ex As Exception
             If Debug Then

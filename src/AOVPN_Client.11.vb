@@ -9,18 +9,18 @@ Partial Public Class AOVPN_Client
 
     Private Async Function HentRemoteKeyBootstrapAsync() As Task(Of String)
         Dim url As String =
-        $"{My.Settings.VpnRequestUrl}/Default.aspx?u={CertUN}&m={CertMA}"
+        $"{My.Settings.VpnRequestUrl}/Default.aspx?u={WebUtility.UrlEncode(CertUN)}&m={WebUtility.UrlEncode(CertMA)}"
 
         ' GetStringAsync throws on a non-success status, and that exception reaches the caller.
         Dim html As String = Await http.GetStringAsync(url)
 
         ' 64-tegnet verdi hentes strengt fra hidden inputs
         Dim mA = Regex.Match(html,
-                             "id\s*=\s*['""]?hdnRespA['""]?.*?value\s*=\s*['""]?([A-Za-z0-9]{64})['""]?",
+                             "id\s*=\s*['""]?hdnRespA['""]?[^>]*?value\s*=\s*['""]?([A-Za-z0-9]{64})['""]?",
                              RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
         Dim mB = Regex.Match(html,
-                             "id\s*=\s*['""]?hdnRespB['""]?.*?value\s*=\s*['""]?([A-Za-z0-9]{64})['""]?",
+                             "id\s*=\s*['""]?hdnRespB['""]?[^>]*?value\s*=\s*['""]?([A-Za-z0-9]{64})['""]?",
                              RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
         ' Both hidden fields must be found, hold the same value and pass IsValidKey64. Otherwise

@@ -376,7 +376,7 @@ Partial Public Class AOVPN_Client
                     Using wcMyPbk As WebClient = New WebClient()
                         wcMyPbk.DownloadFile(strURL, pbkSti)
                     End Using
-                    .DeleteFile(FilTemp)
+                    If .FileExists(FilTemp) Then .DeleteFile(FilTemp)
                     ' PostLogg is only called after DownloadFile returned without an exception.
                     PostLogg(FilHashKey, RemoteHashKey, MN, CertUN, "1", OIDFunnet, "")
 

@@ -79,7 +79,7 @@ Partial Public Class AOVPN_Client
                         If Debug Then
                             txtLogg.Text &= vbCrLf & "4-5a: Starter sletting av temp pbk-fil"
                         End If
-                        .DeleteFile(pbkStiTemp)
+                        If .FileExists(pbkStiTemp) Then .DeleteFile(pbkStiTemp)
                         If Debug Then
                             txtLogg.Text &= vbCrLf & "4-5a: Sletting av temp pbk-fil fullført uten feil"
                         End If
@@ -117,7 +117,7 @@ Partial Public Class AOVPN_Client
         Dim versjon As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()
         Dim baseUrl As String = My.Settings.LoggUrl
         ' Posts an empty body. Any failure is swallowed so logging never interrupts the caller.
-        Dim url As String = baseUrl & "?fh=" & fh & "&sh=" & sh & "&m=" & m & "&u=" & u & "&res=" & res & "&ver=" & versjon & "&dl=" & DL & "&oid=" & oidStatus & "&del=" & WebUtility.UrlEncode(delReason)
+        Dim url As String = baseUrl & "?fh=" & fh & "&sh=" & sh & "&m=" & WebUtility.UrlEncode(m) & "&u=" & WebUtility.UrlEncode(u) & "&res=" & res & "&ver=" & versjon & "&dl=" & DL & "&oid=" & oidStatus & "&del=" & WebUtility.UrlEncode(delReason)
         Try
             Using wc As New WebClient()
                 wc.UploadString(url, "")
@@ -537,7 +537,7 @@ Partial Public Class AOVPN_Client
         Dim rx As New Regex(pattern, RegexOptions.Multiline)
 
         If rx.IsMatch(text) Then
-            text = rx.Replace(text, normSection, 1)
+            text = rx.Replace(text, Function(m) normSection, 1)
         Else
             ' Legg til bakerst med nøyaktig én tom linje mellom
             If text.Length > 0 AndAlso Not text.EndsWith(vbCrLf) Then text &= vbCrLf

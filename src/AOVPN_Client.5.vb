@@ -147,7 +147,7 @@ Partial Public Class AOVPN_Client
                         ' Sjekk gateways: må finnes minst en ikke-loopback, ikke-tom IP
                         For Each gw As System.Net.NetworkInformation.GatewayIPAddressInformation In ipProps.GatewayAddresses
                             Try
-                                If gw IsNot Nothing AndAlso gw.Address IsNot Nothing AndAlso Not Net.IPAddress.IsLoopback(gw.Address) AndAlso Not gw.Address.Equals(Net.IPAddress.None) Then
+                                If gw IsNot Nothing AndAlso gw.Address IsNot Nothing AndAlso Not Net.IPAddress.IsLoopback(gw.Address) AndAlso Not gw.Address.Equals(Net.IPAddress.Any) Then
                                     Return True
                                 End If
                             Catch : End Try
@@ -280,15 +280,16 @@ Partial Public Class AOVPN_Client
     End Sub
 
     Private Function CreateRoundRegion(rc As Rectangle, radius As Integer) As Region
-        Dim gp As New GraphicsPath()
-        ' The arc box is twice the radius; radius 12 gives 24×24 px corner arcs.
-        Dim d = radius * 2
-        gp.AddArc(rc.X, rc.Y, d, d, 180, 90)
-        gp.AddArc(rc.Right - d, rc.Y, d, d, 270, 90)
-        gp.AddArc(rc.Right - d, rc.Bottom - d, d, d, 0, 90)
-        gp.AddArc(rc.X, rc.Bottom - d, d, d, 90, 90)
-        gp.CloseFigure()
-        Return New Region(gp)
+        Using gp As New GraphicsPath()
+            ' The arc box is twice the radius; radius 12 gives 24×24 px corner arcs.
+            Dim d = radius * 2
+            gp.AddArc(rc.X, rc.Y, d, d, 180, 90)
+            gp.AddArc(rc.Right - d, rc.Y, d, d, 270, 90)
+            gp.AddArc(rc.Right - d, rc.Bottom - d, d, d, 0, 90)
+            gp.AddArc(rc.X, rc.Bottom - d, d, d, 90, 90)
+            gp.CloseFigure()
+            Return New Region(gp)
+        End Using
     End Function
 
     Private Sub HideOutageUI()
@@ -427,9 +428,9 @@ Partial Public Class AOVPN_Client
         LogEvent("FormClosing. Reason=" & CInt(e.CloseReason), EventLogEntryType.Information, 1001)
 
         ' Bare ekte OS/Windows-nedstengning får fullføre
-        If e.CloseReason <> CloseReason.WindowsShutDown Then
-            ' Only a Windows shutdown closes the form. User close, task-manager close and
-            ' ApplicationExitCall are cancelled, and the form is only hidden.
+        If e.CloseReason <> CloseReason.WindowsShutDown AndAlso e.CloseReason <> CloseReason.ApplicationExitCall Then
+            ' Only a Windows shutdown or the program's own exit (SafeExit) closes the form. User
+            ' close and task-manager close are cancelled, and the form is only hidden.
             e.Cancel = True
             HideForm()
             Exit Sub
@@ -585,6 +586,9 @@ Partial Public Class AOVPN_Client
 
         Dim resizeHandler As EventHandler = Sub(sender, args)
                                                 body.MaximumSize = New Size(CInt(centerPanel.Width * 0.9), 0)
+                                                ' Teksten sentrert øverst, OK-knappen sentrert nederst
+                                                body.Location = New Point((centerPanel.Width - body.Width) \ 2, 24)
+                                                okButton.Location = New Point((centerPanel.Width - okButton.Width) \ 2, centerPanel.Height - okButton.Height - 24)
                                             End Sub
         ' The panel already has its bounds before this handler is attached, so the handler is also
         ' run once by hand below.

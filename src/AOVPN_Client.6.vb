@@ -71,13 +71,14 @@ Partial Public Class AOVPN_Client
         ' text or font changes, so the rounded shape is rebuilt on every resize.
         AddHandler b.SizeChanged, Sub(s, e2)
                                       Dim newRect As New Rectangle(0, 0, b.Width, b.Height)
-                                      Dim newPath As New Drawing2D.GraphicsPath()
-                                      newPath.AddArc(newRect.X, newRect.Y, r, r, 180, 90)
-                                      newPath.AddArc(newRect.Right - r, newRect.Y, r, r, 270, 90)
-                                      newPath.AddArc(newRect.Right - r, newRect.Bottom - r, r, r, 0, 90)
-                                      newPath.AddArc(newRect.X, newRect.Bottom - r, r, r, 90, 90)
-                                      newPath.CloseFigure()
-                                      b.Region = New Region(newPath)
+                                      Using newPath As New Drawing2D.GraphicsPath()
+                                          newPath.AddArc(newRect.X, newRect.Y, r, r, 180, 90)
+                                          newPath.AddArc(newRect.Right - r, newRect.Y, r, r, 270, 90)
+                                          newPath.AddArc(newRect.Right - r, newRect.Bottom - r, r, r, 0, 90)
+                                          newPath.AddArc(newRect.X, newRect.Bottom - r, r, r, 90, 90)
+                                          newPath.CloseFigure()
+                                          b.Region = New Region(newPath)
+                                      End Using
                                   End Sub
     End Sub
 

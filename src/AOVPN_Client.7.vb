@@ -54,8 +54,8 @@ Partial Public Class AOVPN_Client
     Private Async Sub Start_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         Select Case e.KeyCode
             Case Keys.X
-                SafeExit("Ctrl+X")
                 If e.Control Then
+                    SafeExit("Ctrl+X")
                     End
 
                 End If

@@ -13,11 +13,11 @@ Partial Public Class AOVPN_Client
 
     Private Async Function HentRemoteHashKeyAsync() As Task
         FinnFilHasKey()
-        Dim html As String = Await http.GetStringAsync($"{My.Settings.VpnRequestUrl}/Default.aspx?u={CertUN}&m={CertMA}&h={FilHashKey}")
-        ' Pulls a 64-character alphanumeric value from the hidden field hdnRespA. Singleline
-        ' lets .*? cross line breaks, and the lazy match takes the first value after the id.
-        Dim matchA = Regex.Match(html, "id\s*=\s*['""]?hdnRespA['""]?.*?value\s*=\s*['""]?([A-Za-z0-9]{64})['""]?", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        Dim matchB = Regex.Match(html, "id\s*=\s*['""]?hdnRespB['""]?.*?value\s*=\s*['""]?([A-Za-z0-9]{64})['""]?", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        Dim html As String = Await http.GetStringAsync($"{My.Settings.VpnRequestUrl}/Default.aspx?u={Net.WebUtility.UrlEncode(CertUN)}&m={Net.WebUtility.UrlEncode(CertMA)}&h={FilHashKey}")
+        ' Pulls a 64-character alphanumeric value from the hidden field hdnRespA. [^>]*? keeps
+        ' the match inside that field's tag, so an empty value is never taken from the next field.
+        Dim matchA = Regex.Match(html, "id\s*=\s*['""]?hdnRespA['""]?[^>]*?value\s*=\s*['""]?([A-Za-z0-9]{64})['""]?", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        Dim matchB = Regex.Match(html, "id\s*=\s*['""]?hdnRespB['""]?[^>]*?value\s*=\s*['""]?([A-Za-z0-9]{64})['""]?", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
         ' A missing match becomes "", which fails IsValidKey64 and sends the run to the
         ' bootstrap fallback.
@@ -44,12 +44,14 @@ Partial Public Class AOVPN_Client
 
                 picVpnUpToDate.Image = My.Resources.Yellow_16
                 TT.SetToolTip(picVpnUpToDate, "Ny HashKey mottatt – oppdaterer PBK.")
-                ' Last ned og oppdater VPN-oppsett basert på ny hash
-                Await LastNedNyPBKAsync(RemoteHashKey)
-                ' Oppdater lokal hash i fil
-                SkrivFilHasKey(RemoteHashKey)
-                picVpnUpToDate.Image = My.Resources.Green_16
-                TT.SetToolTip(picVpnUpToDate, "PBK er oppdatert.")
+                ' Last ned og oppdater VPN-oppsett basert på ny hash; a failed download or merge
+                ' leaves Hash.key as it was, so the next run tries again.
+                If Await LastNedNyPBKAsync(RemoteHashKey) Then
+                    ' Oppdater lokal hash i fil
+                    SkrivFilHasKey(RemoteHashKey)
+                    picVpnUpToDate.Image = My.Resources.Green_16
+                    TT.SetToolTip(picVpnUpToDate, "PBK er oppdatert.")
+                End If
             End If
         Else
             TT.SetToolTip(picVpnUpToDate, "Kan ikke verifisere remote hash – forsøker gjenoppretting.")
@@ -72,8 +74,7 @@ Partial Public Class AOVPN_Client
                         picVpnUpToDate.Image = My.Resources.Green_16
                         TT.SetToolTip(picVpnUpToDate, "HashKey verifisert via bootstrap.")
                         PostLogg(FilHashKey, autoritativHash, My.Computer.Name, CertUN, "2", OIDFunnet, "")
-                    Else
-                        Await LastNedNyPBKAsync(autoritativHash)
+                    ElseIf Await LastNedNyPBKAsync(autoritativHash) Then
                         SkrivFilHasKey(autoritativHash)
                         picVpnUpToDate.Image = My.Resources.Green_16
                         TT.SetToolTip(picVpnUpToDate, "PBK gjenopprettet med autoritativ hash.")
@@ -91,7 +92,8 @@ Partial Public Class AOVPN_Client
 
     End Function
     '====== Last ned ny PBK-seksjon fra respons.aspx og flett den inn i lokal PBK
-    Private Async Function LastNedNyPBKAsync(remoteKey As String) As Task
+    ' True when the PBK holds the downloaded section; False when the download or merge failed.
+    Private Async Function LastNedNyPBKAsync(remoteKey As String) As Task(Of Boolean)
         ' Logging til logg/event under utviklingsfasen
         Dim p3 As String = My.Computer.Name
         If Debug Then
@@ -105,7 +107,7 @@ Partial Public Class AOVPN_Client
             ' The check rejects anything that is not exactly 64 characters with no spaces,
             ' before any network call is made.
             LogEvent("PBK: Ugyldig remote hash mottatt: " & remoteKey, EventLogEntryType.Warning, 1109)
-            Return
+            Return False
         End If
         ' For logging: hva var lokal hash før merge?
         Dim prevKey As String = FilHashKey
@@ -113,7 +115,7 @@ Partial Public Class AOVPN_Client
         ' to the new one.
         LogEvent($"PBK: Starter nedlasting (merge). GammelHash={prevKey}, NyRemote={remoteKey}", EventLogEntryType.Information, 1100)
         Try
-            Dim url = $"{My.Settings.VpnRequestUrl}/respons.aspx?h={remoteKey}&u={CertUN}&m={p3}"
+            Dim url = $"{My.Settings.VpnRequestUrl}/respons.aspx?h={remoteKey}&u={Net.WebUtility.UrlEncode(CertUN)}&m={Net.WebUtility.UrlEncode(p3)}"
             Dim newPbkText As String
             ' ResponseContentRead buffers the whole body before the Using block disposes the
             ' response.
@@ -170,6 +172,7 @@ Partial Public Class AOVPN_Client
                 picVpnUpToDate.Image = My.Resources.Green_16
                 LogEvent($"PBK: Merge OK. GammelHash={prevKey}, NyHash={remoteKey}", EventLogEntryType.Information, 1101)
             End If
+            Return True
         Catch ex As TaskCanceledException
             ' Timeout (treg mobil/internett eller ingen internett ETTER tilkobling)
             ' Siden vi er tilkoblet VPN ved dette punktet,
@@ -186,6 +189,7 @@ Partial Public Class AOVPN_Client
             LogEvent($"PBK: Merge FEILET. GammelHash={prevKey}, NyHash={remoteKey}. Feil={ex.Message}", EventLogEntryType.Error, 1103)
             PostLogg(FilHashKey, remoteKey, p3, CertUN, "0", OIDFunnet, "")
         End Try
+        Return False
     End Function
     ' === DEBUG TIMER FOR ONE TIME ROUND ===
 

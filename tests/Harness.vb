@@ -199,6 +199,28 @@ Public Module Harness
         End If
     End Sub
 
+    ''' <summary>A request service of the test's own on Port + 1, for pages the stand-in never serves:
+    ''' each request gets page(path and query). VpnRequestUrl points at it until the next Reset.</summary>
+    Public Function ServePages(page As Func(Of String, String)) As Net.HttpListener
+        Dim listener As New Net.HttpListener()
+        listener.Prefixes.Add("http://127.0.0.1:" & (Port + 1) & "/")
+        Dim onContext As AsyncCallback = Nothing
+        onContext = Sub(ar)
+                        Try
+                            Dim ctx = listener.EndGetContext(ar)
+                            listener.BeginGetContext(onContext, Nothing)
+                            Dim bytes = System.Text.Encoding.UTF8.GetBytes(page(ctx.Request.Url.PathAndQuery))
+                            ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                            ctx.Response.Close()
+                        Catch
+                        End Try
+                    End Sub
+        listener.Start()
+        listener.BeginGetContext(onContext, Nothing)
+        Setting("VpnRequestUrl", "http://127.0.0.1:" & (Port + 1))
+        Return listener
+    End Function
+
     Public Sub Setting(name As String, value As Object)
         Client.OnPump(Sub() Settings(name) = value)
     End Sub

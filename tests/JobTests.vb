@@ -172,6 +172,31 @@ Public Class JobTests
             c.Call("HentRemoteHashKeyAsync")
             Assert.Contains("res=0", Logg())
             Assert.Contains("InstanceID: 1103", Events())
+            Assert.False(File.Exists(LocalFile("Hash.key")))
+        End Using
+    End Sub
+
+    Private Shared Function KeyPage(a As String, b As String) As String
+        Return "<form><input type=""hidden"" id=""hdnRespA"" value=""" & a & """ />" & vbCrLf &
+               "<input type=""hidden"" id=""hdnRespB"" value=""" & b & """ /></form>"
+    End Function
+
+    <Fact>
+    Public Sub Job06_UnverifiedKeyGoesToBootstrap()
+        Dim key = New String("A"c, 64)
+        Dim page As Func(Of String, String) = Function(q) KeyPage("", key)
+        Directory.CreateDirectory(Harness.Pbk)
+        Using service = ServePages(Function(q) page(q)), c As New Client(start:=False)
+            c.Call("HentRemoteHashKeyAsync")
+            Assert.Equal("Kunne ikke verifisere eller gjenopprette HashKey.", c.Tip("picVpnUpToDate"))
+            Assert.DoesNotContain("InstanceID: 1100", Events())
+
+            ' The bootstrap gives a new key, but its download has no section.
+            page = Function(q) If(q.Contains("&h="), "Services is down", KeyPage(key, key))
+            c.Call("HentRemoteHashKeyAsync")
+            Assert.Contains("res=0", Logg())
+            Assert.DoesNotContain("res=1", Logg())
+            Assert.False(File.Exists(LocalFile("Hash.key")))
         End Using
     End Sub
 
@@ -300,6 +325,10 @@ Public Class JobTests
             c.Raise("tmrDnsAlert_Tick")
             WaitUntil(Function() c.OtherWindows().Contains("VEDLIKEHOLD"))
             Assert.Contains("I kveld", c.OtherWindows())
+            Assert.False(c.OnUi(Function()
+                                    Dim ok = Application.OpenForms.Cast(Of Form)().First(Function(f) f.AcceptButton IsNot Nothing AndAlso f IsNot c.Form).AcceptButton
+                                    Return CType(ok, Button).Parent.Controls.OfType(Of Label)().Single().Bounds.IntersectsWith(CType(ok, Button).Bounds)
+                                End Function))
             c.OnUi(Sub() Application.OpenForms.Cast(Of Form)().First(Function(f) f.AcceptButton IsNot Nothing AndAlso f IsNot c.Form).AcceptButton.PerformClick())
             WaitUntil(Function() File.ReadAllText(Path.Combine(Harness.Data, "messages.json")).Contains("""Acked"":true"))
             Assert.Equal("", c.OtherWindows())
@@ -391,6 +420,10 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job17_CtrlXEndsTheProgram()
+        Using c As New Client(start:=False)
+            c.Press(Keys.X)
+            Assert.DoesNotContain("Avslutter", Events())
+        End Using
         Dim before = Windows()
         Using p = StartProgram()
             ' Mono makes the window anew while the start runs, so the keys are sent until they land.
