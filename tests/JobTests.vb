@@ -420,7 +420,8 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job17_CtrlXEndsTheProgram()
-        Using c As New Client(start:=False)
+        Using c As New Client()
+            c.WaitStarted()
             c.Press(Keys.X)
             Assert.DoesNotContain("Avslutter", Events())
         End Using
