@@ -326,8 +326,8 @@ Public Class JobTests
             WaitUntil(Function() c.OtherWindows().Contains("VEDLIKEHOLD"))
             Assert.Contains("I kveld", c.OtherWindows())
             Assert.False(c.OnUi(Function()
-                                    Dim ok = Application.OpenForms.Cast(Of Form)().First(Function(f) f.AcceptButton IsNot Nothing AndAlso f IsNot c.Form).AcceptButton
-                                    Return CType(ok, Button).Parent.Controls.OfType(Of Label)().Single().Bounds.IntersectsWith(CType(ok, Button).Bounds)
+                                    Dim ok = CType(Application.OpenForms.Cast(Of Form)().First(Function(f) f.AcceptButton IsNot Nothing AndAlso f IsNot c.Form).AcceptButton, Button)
+                                    Return ok.Parent.Controls.OfType(Of Label)().Single().Bounds.IntersectsWith(ok.Bounds)
                                 End Function))
             c.OnUi(Sub() Application.OpenForms.Cast(Of Form)().First(Function(f) f.AcceptButton IsNot Nothing AndAlso f IsNot c.Form).AcceptButton.PerformClick())
             WaitUntil(Function() File.ReadAllText(Path.Combine(Harness.Data, "messages.json")).Contains("""Acked"":true"))
