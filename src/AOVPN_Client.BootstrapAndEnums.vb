@@ -57,19 +57,19 @@ Partial Public Class AOVPN_Client
 
 End Class
 
-    Module OtherMethods
-    Dim PF As Form
+Module OtherMethods
+    Dim dialogForm As Form
     Public Sub ExitApplication()
         Application.Exit()
     End Sub
     Public Sub ShowDialog()
         ' A call made while the dialog is still open does nothing.
-        If PF Is Nothing OrElse PF.IsDisposed Then
-            PF = New Form
-            PF.ShowDialog()
-            ' Read the result before PF is cleared. Abort closes the whole application.
-            Dim aborted As Boolean = PF.DialogResult = DialogResult.Abort
-            PF = Nothing
+        If dialogForm Is Nothing OrElse dialogForm.IsDisposed Then
+            dialogForm = New Form
+            dialogForm.ShowDialog()
+            ' Read the result before dialogForm is cleared. Abort closes the whole application.
+            Dim aborted As Boolean = dialogForm.DialogResult = DialogResult.Abort
+            dialogForm = Nothing
             If aborted Then ExitApplication()
         End If
     End Sub

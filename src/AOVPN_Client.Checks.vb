@@ -59,7 +59,7 @@ Partial Public Class AOVPN_Client
         'sjekk userCert
         UserCertFunnet = False
 
-        Dim RetnCertStore As X509Store
+        Dim RotCertStore As X509Store
         For Each UserCert As X509Certificate2 In MyCertStore.Certificates
 
             With UserCert
@@ -204,10 +204,10 @@ Partial Public Class AOVPN_Client
 
 
         'Sjekk rotsertifikater
-        RetnCertStore = New X509Store(StoreName.Root, StoreLocation.CurrentUser)
-        RetnCertStore.Open(OpenFlags.ReadOnly)
+        RotCertStore = New X509Store(StoreName.Root, StoreLocation.CurrentUser)
+        RotCertStore.Open(OpenFlags.ReadOnly)
 
-        For Each RotCert As X509Certificate2 In RetnCertStore.Certificates
+        For Each RotCert As X509Certificate2 In RotCertStore.Certificates
 
             CertTilUtlop = RotCert.NotAfter
             DaysToExpire = DateDiff(DateInterval.Day, Now(), CertTilUtlop)
@@ -243,7 +243,7 @@ Partial Public Class AOVPN_Client
             End With
 
         Next
-        RetnCertStore.Close()
+        RotCertStore.Close()
 
         If UserCertFunnet = False Then
             If Debug = True Then
@@ -285,7 +285,7 @@ Partial Public Class AOVPN_Client
 
     Private Sub SjekkPBK()
         ' Refreshes FilHashKey so the log below shows the current file content.
-        FinnFilHasKey()
+        FinnFilHashKey()
         ' Sets the pbkSti field that SLETTESHentNyPBK relies on, so this must run before a
         ' download.
         pbkSti = Path.Combine(
@@ -402,7 +402,7 @@ Partial Public Class AOVPN_Client
     ''' Missing file or empty file leaves FilHashKey as "". Otherwise the last line wins, trimmed
     ''' and upper-cased. Example: lines "abc" and " def " give "DEF".
     ''' </summary>
-    Private Sub FinnFilHasKey()
+    Private Sub FinnFilHashKey()
         FilHashKey = ""
 
         With My.Computer.FileSystem
@@ -423,7 +423,7 @@ Partial Public Class AOVPN_Client
     ''' Writes KeyString as the whole file content. The reader upper-cases it, so case written here
     ''' does not matter.
     ''' </summary>
-    Private Sub SkrivFilHasKey(KeyString As String)
+    Private Sub SkrivFilHashKey(KeyString As String)
 
         Dim sti As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Network\Connections\Pbk\Hash.key"
 

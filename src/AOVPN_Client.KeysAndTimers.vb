@@ -51,7 +51,7 @@ Partial Public Class AOVPN_Client
         End Try
     End Function
 
-    Private Async Sub Start_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Async Sub AOVPN_Client_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         Select Case e.KeyCode
             Case Keys.X
                 If e.Control Then

@@ -226,7 +226,7 @@ Partial Public Class AOVPN_Client
         killProcess()
         btnStartVPN.Visible = False
         KeyPreview = True
-        AddHandler txtLogg.KeyDown, AddressOf Start_KeyDown
+        AddHandler txtLogg.KeyDown, AddressOf AOVPN_Client_KeyDown
         AddHandler SystemEvents.PowerModeChanged, AddressOf OnPowerModeChanged
 
         ' The reason is computed before the checks and sent with PostLogg at the end of Load.

@@ -424,7 +424,7 @@ Partial Public Class AOVPN_Client
         SetThreadExecutionState(EXECUTION_STATE.ES_CONTINUOUS)
     End Sub
 
-    Private Sub Start_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub AOVPN_Client_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
         LogEvent("FormClosing. Reason=" & CInt(e.CloseReason), EventLogEntryType.Information, 1001)
 
         ' Bare ekte OS/Windows-nedstengning får fullføre

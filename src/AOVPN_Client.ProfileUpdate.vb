@@ -12,7 +12,7 @@ Partial Public Class AOVPN_Client
     '===========================================================================================
 
     Private Async Function HentRemoteHashKeyAsync() As Task
-        FinnFilHasKey()
+        FinnFilHashKey()
         Dim html As String = Await http.GetStringAsync($"{My.Settings.VpnRequestUrl}/Default.aspx?u={Net.WebUtility.UrlEncode(CertUN)}&m={Net.WebUtility.UrlEncode(CertMA)}&h={FilHashKey}")
         ' Pulls a 64-character alphanumeric value from the hidden field hdnRespA. [^>]*? keeps
         ' the match inside that field's tag, so an empty value is never taken from the next field.
@@ -48,7 +48,7 @@ Partial Public Class AOVPN_Client
                 ' leaves Hash.key as it was, so the next run tries again.
                 If Await LastNedNyPBKAsync(RemoteHashKey) Then
                     ' Oppdater lokal hash i fil
-                    SkrivFilHasKey(RemoteHashKey)
+                    SkrivFilHashKey(RemoteHashKey)
                     picVpnUpToDate.Image = My.Resources.Green_16
                     TT.SetToolTip(picVpnUpToDate, "PBK er oppdatert.")
                 End If
@@ -68,14 +68,14 @@ Partial Public Class AOVPN_Client
 
                     RemoteHashKey = autoritativHash
 
-                    ' FilHashKey is the value read by FinnFilHasKey at the start of this
+                    ' FilHashKey is the value read by FinnFilHashKey at the start of this
                     ' method.
                     If autoritativHash = FilHashKey Then
                         picVpnUpToDate.Image = My.Resources.Green_16
                         TT.SetToolTip(picVpnUpToDate, "HashKey verifisert via bootstrap.")
                         PostLogg(FilHashKey, autoritativHash, My.Computer.Name, CertUN, "2", OIDFunnet, "")
                     ElseIf Await LastNedNyPBKAsync(autoritativHash) Then
-                        SkrivFilHasKey(autoritativHash)
+                        SkrivFilHashKey(autoritativHash)
                         picVpnUpToDate.Image = My.Resources.Green_16
                         TT.SetToolTip(picVpnUpToDate, "PBK gjenopprettet med autoritativ hash.")
                         ' PostLogg status codes as used here: "2" means already current, "1"
@@ -95,7 +95,7 @@ Partial Public Class AOVPN_Client
     ' True when the PBK holds the downloaded section; False when the download or merge failed.
     Private Async Function LastNedNyPBKAsync(remoteKey As String) As Task(Of Boolean)
         ' Logging til logg/event under utviklingsfasen
-        Dim p3 As String = My.Computer.Name
+        Dim maskinNavn As String = My.Computer.Name
         If Debug Then
             txtLogg.Text &= vbCrLf & "4:   Start Nedlasting (async, merge-in-place)"
         End If
@@ -115,7 +115,7 @@ Partial Public Class AOVPN_Client
         ' to the new one.
         LogEvent($"PBK: Starter nedlasting (merge). GammelHash={prevKey}, NyRemote={remoteKey}", EventLogEntryType.Information, 1100)
         Try
-            Dim url = $"{My.Settings.VpnRequestUrl}/respons.aspx?h={remoteKey}&u={Net.WebUtility.UrlEncode(CertUN)}&m={Net.WebUtility.UrlEncode(p3)}"
+            Dim url = $"{My.Settings.VpnRequestUrl}/respons.aspx?h={remoteKey}&u={Net.WebUtility.UrlEncode(CertUN)}&m={Net.WebUtility.UrlEncode(maskinNavn)}"
             Dim newPbkText As String
             ' ResponseContentRead buffers the whole body before the Using block disposes the
             ' response.
@@ -128,25 +128,25 @@ Partial Public Class AOVPN_Client
             ' An empty or whitespace-only body counts as a failed download.
             If String.IsNullOrWhiteSpace(newPbkText) Then Throw New InvalidDataException("Tom PBK-respons fra server.")
             ' --- Merge logic ---
-            Dim ouName = "SELROVEX VPN"
+            Dim sectionName = "SELROVEX VPN"
             ' Only the [SELROVEX VPN] section is taken from the download. Any other sections
             ' in the server file are ignored.
-            Dim serverSection = ExtractIniSection(newPbkText, ouName)
+            Dim serverSection = ExtractIniSection(newPbkText, sectionName)
             If String.IsNullOrWhiteSpace(serverSection) Then
-                Throw New InvalidDataException($"Nedlastet PBK inneholder ikke seksjonen [{ouName}].")
+                Throw New InvalidDataException($"Nedlastet PBK inneholder ikke seksjonen [{sectionName}].")
             End If
             ' Sørg for at PBK-filen finnes
             EnsurePbkFileExists(pbkSti)
             ' Les nåværende PBK (vi bevarer encoding ved skriving)
-            Dim pbkEncStr As Encoding = Nothing
+            Dim pbkEncoding As Encoding = Nothing
             ' The encoding found here is reused when writing, so the file keeps its original
             ' encoding.
-            Dim currentPbk As String = ReadAllTextPreserveEncoding(pbkSti, pbkEncStr)
+            Dim currentPbk As String = ReadAllTextPreserveEncoding(pbkSti, pbkEncoding)
             ' A null read is treated as an empty file, so the upsert creates the section from
             ' scratch.
             If currentPbk Is Nothing Then currentPbk = String.Empty
             ' Rent "upsert": erstatt/ sett inn seksjonen, ikke rør resten
-            Dim mergedPbk = UpsertIniSection(currentPbk, ouName, serverSection)
+            Dim mergedPbk = UpsertIniSection(currentPbk, sectionName, serverSection)
 
             ' Hvis ingenting endrer seg - info om det til bruker
             If String.Equals(NormalizeNewlines(currentPbk), NormalizeNewlines(mergedPbk), StringComparison.Ordinal) Then
@@ -154,20 +154,20 @@ Partial Public Class AOVPN_Client
                 ' endings does not trigger a write.
                 TT.SetToolTip(picVpnUpToDate, "HashKey er verifisert og oppsett er allerede oppdatert")
                 picVpnUpToDate.Image = My.Resources.Green_16
-                PostLogg(FilHashKey, remoteKey, p3, CertUN, "2", OIDFunnet, "")
+                PostLogg(FilHashKey, remoteKey, maskinNavn, CertUN, "2", OIDFunnet, "")
                 If Debug Then
                     txtLogg.Text &= vbCrLf & "4-6: Ingen endring i PBK etter merge (allerede oppdatert)."
                 End If
             Else
                 ' Atomisk skriv (bevarer encoding) + skriv til logg
-                WriteAllTextAtomicPreserveEncoding(pbkSti, mergedPbk, pbkEncStr)
+                WriteAllTextAtomicPreserveEncoding(pbkSti, mergedPbk, pbkEncoding)
 
                 ' Strengere rengjøring etter skriving (fjerner dobble/innrykk rundt FilHashKey)
                 RemoveHashKeyNoiseFromPbk(pbkSti)
 
                 ' Logg etter merge
-                LogAfterMerge(ouName)
-                PostLogg(FilHashKey, remoteKey, p3, CertUN, "1", OIDFunnet, "")
+                LogAfterMerge(sectionName)
+                PostLogg(FilHashKey, remoteKey, maskinNavn, CertUN, "1", OIDFunnet, "")
                 TT.SetToolTip(picVpnUpToDate, "Ny [SELROVEX VPN]-seksjon er skrevet til PBK")
                 picVpnUpToDate.Image = My.Resources.Green_16
                 LogEvent($"PBK: Merge OK. GammelHash={prevKey}, NyHash={remoteKey}", EventLogEntryType.Information, 1101)
@@ -181,13 +181,13 @@ Partial Public Class AOVPN_Client
             ' An HttpClient timeout surfaces as TaskCanceledException. This catch must stay
             ' ahead of the general Exception catch, or it would never be reached.
             LogEvent($"PBK: Tidsavbrudd (merge). GammelHash={prevKey}, NyHash={remoteKey}. Feil={ex.Message}", EventLogEntryType.Warning, 1102)
-            PostLogg(FilHashKey, remoteKey, p3, CertUN, "0", OIDFunnet, "")
+            PostLogg(FilHashKey, remoteKey, maskinNavn, CertUN, "0", OIDFunnet, "")
         Catch ex As Exception
             If Debug Then
                 txtLogg.Text &= vbCrLf & "4-99: Merge feilet: " & ex.Message
             End If
             LogEvent($"PBK: Merge FEILET. GammelHash={prevKey}, NyHash={remoteKey}. Feil={ex.Message}", EventLogEntryType.Error, 1103)
-            PostLogg(FilHashKey, remoteKey, p3, CertUN, "0", OIDFunnet, "")
+            PostLogg(FilHashKey, remoteKey, maskinNavn, CertUN, "0", OIDFunnet, "")
         End Try
         Return False
     End Function
