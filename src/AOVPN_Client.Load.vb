@@ -19,8 +19,7 @@ Partial Public Class AOVPN_Client
             .BackColor = Color.FromArgb(18, 28, 40),
             .Visible = False
         }
-            Dim leftPad As Integer = 10
-            devBar.Padding = New Padding(leftPad, 6, 10, 6)
+            devBar.Padding = New Padding(10, 6, 10, 6)
 
             If btnTestDnsAlert IsNot Nothing Then
                 StyleDevButton(btnTestDnsAlert, "Hent melding")
@@ -44,7 +43,7 @@ Partial Public Class AOVPN_Client
         b.AutoSizeMode = AutoSizeMode.GrowAndShrink
         b.FlatStyle = FlatStyle.Flat
         b.FlatAppearance.BorderSize = 1
-        b.FlatAppearance.BorderColor = Color.FromArgb(0, 200, 255)
+        b.FlatAppearance.BorderColor = BrandCyan
         b.FlatAppearance.MouseOverBackColor = Color.FromArgb(30, 45, 60)
         b.FlatAppearance.MouseDownBackColor = Color.FromArgb(24, 36, 50)
         b.BackColor = Color.FromArgb(20, 32, 46)

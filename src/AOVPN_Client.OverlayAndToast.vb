@@ -64,7 +64,7 @@ Partial Public Class AOVPN_Client
 
         ' Skriv til .new med samme encoding/BOM som original. Encoding.Default (a file without BOM) is
         ' UTF-8 under Mono, and gets no BOM.
-        Dim bytes As Byte() = If(TypeOf enc Is UTF8Encoding AndAlso DirectCast(enc, UTF8Encoding).GetPreamble().Length > 0 AndAlso enc IsNot Encoding.Default,
+        Dim bytes As Byte() = If(TypeOf enc Is UTF8Encoding AndAlso enc.GetPreamble().Length > 0 AndAlso enc IsNot Encoding.Default,
                              New Byte() {&HEF, &HBB, &HBF}.Concat(enc.GetBytes(content)).ToArray(),
                              If(enc Is Encoding.Unicode, New Byte() {&HFF, &HFE}.Concat(enc.GetBytes(content)).ToArray(),
                              If(enc Is Encoding.BigEndianUnicode, New Byte() {&HFE, &HFF}.Concat(enc.GetBytes(content)).ToArray(),

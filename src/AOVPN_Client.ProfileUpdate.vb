@@ -27,7 +27,6 @@ Partial Public Class AOVPN_Client
         ' and hashB match.
         Dim isBackupDown As Boolean = html.IndexOf("Services is down", StringComparison.OrdinalIgnoreCase) >= 0
 
-        IsValidKey64(FilHashKey)
         ' Sjekk om vi kan bruke Respons.aspx (hashA == hashB)
         If IsValidKey64(hashA) AndAlso hashA = hashB AndAlso Not isBackupDown Then
             ' Fullverifisert – bruk som før

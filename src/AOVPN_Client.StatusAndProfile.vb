@@ -204,7 +204,6 @@ Partial Public Class AOVPN_Client
     Private Sub VPNRunning()
         Dim interfaces() As NetworkInterface = NetworkInterface.GetAllNetworkInterfaces()
         Dim VPNFound As Boolean = False
-        VPNFound = False
         LogNic("NIC logging start")
 
         For Each n In interfaces
@@ -248,22 +247,21 @@ Partial Public Class AOVPN_Client
             Dim name As String = ext.Oid.FriendlyName
 
 
-            If Debug AndAlso Debug Then
+            If Debug Then
                 LogDbg($"===> Extension: {oid} ({name})")
             End If
 
             ' EKU-registrert
             If oid = "2.5.29.37" AndAlso TypeOf ext Is X509EnhancedKeyUsageExtension Then
                 For Each u In CType(ext, X509EnhancedKeyUsageExtension).EnhancedKeyUsages
-                    If Debug AndAlso Debug Then LogDbg($"- EKU OID: {u.Value} ({u.FriendlyName})")
+                    If Debug Then LogDbg($"- EKU OID: {u.Value} ({u.FriendlyName})")
                     If u.Value = "1.3.6.1.4.1.311.25.2" Then harOid = True
                 Next
             End If
 
             ' CertificatePolicies (kanskje lagt til som policy)
             If oid = "2.5.29.32" Then
-                Dim raw = ext.RawData
-                Dim policies = New AsnEncodedData(ext.Oid, raw).Format(True)
+                Dim policies = New AsnEncodedData(ext.Oid, ext.RawData).Format(True)
                 If Debug Then
                     LogDbg("- Policyer:")
                     LogDbg(policies)
@@ -273,7 +271,7 @@ Partial Public Class AOVPN_Client
 
             ' OID registrert direkte som utvidelse (sjeldent, men tillates)
             If oid = "1.3.6.1.4.1.311.25.2" Then
-                If Debug AndAlso Debug Then LogDbg("- Direkte utvidelse 311.25.2 funnet!")
+                If Debug Then LogDbg("- Direkte utvidelse 311.25.2 funnet!")
                 harOid = True
             End If
         Next
